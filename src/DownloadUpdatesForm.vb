@@ -4,11 +4,11 @@ Imports System.Net
 Imports System.IO
 Imports System.Diagnostics
 Imports System.Collections.Specialized
-Imports SharpCompress.Archive
+Imports SharpCompress.Archives
 Imports SharpCompress.Common
 
 Public Class DownloadUpdatesForm
-    Private httpPath As String = "http://updates.example/updates/OptimusLight/"
+    Private httpPath As String = My.Settings.UpdatesPath
     Private downloadThread As Thread = Nothing
     Private totalFiles As Integer = 0
     Private filesRead As Integer = 0
@@ -57,7 +57,7 @@ Public Class DownloadUpdatesForm
             For Each fileName As String In fileNamesHeap
                 'extract only rar file 
                 If fileName.EndsWith(".rar") Then
-                    rarPath = "LatestUpdates\" + fileName
+                    rarPath = "LatestUpdates/" + fileName
                     DownloadFile(httpPath & fileName, rarPath)
 
                     Try
@@ -87,9 +87,9 @@ Public Class DownloadUpdatesForm
                     Dim ARC As IArchive = ArchiveFactory.Open(rarPath)
                     Dim cur As Object = Directory.GetCurrentDirectory
                     For Each entry As IArchiveEntry In ARC.Entries
-                        If Not entry.IsDirectory AndAlso IsInsideFolder(CStr(cur), entry.FilePath) Then
-                            Console.WriteLine(entry.FilePath)
-                            entry.WriteToDirectory(CStr(cur), ExtractOptions.Overwrite Or ExtractOptions.ExtractFullPath)
+                        If Not entry.IsDirectory AndAlso IsInsideFolder(CStr(cur), entry.Key) Then
+                            Console.WriteLine(entry.Key)
+                            entry.WriteToDirectory(CStr(cur), New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True})
                         End If
                     Next
                     ARC.Dispose()
@@ -248,7 +248,7 @@ Public Class DownloadUpdatesForm
 
             End If
 
-            If File.Exists("LatestUpdates\" & fileNameTxt) Then
+            If File.Exists("LatestUpdates/" & fileNameTxt) Then
                 Me.Close()
 
             End If
