@@ -62,7 +62,7 @@ Public Class DownloadUpdatesForm
 
                     Try
                         Windows.Forms.Control.CheckForIllegalCrossThreadCalls = False
-                        Me.Hide()
+                        Me.Invoke(New MethodInvoker(AddressOf Me.Hide))
                         My.Computer.Network.DownloadFile(httpPath & fileName, _
                             rarPath, Nothing, Nothing, True, 100000, True)
 
@@ -161,6 +161,7 @@ Public Class DownloadUpdatesForm
                 webPageString.Append(readStr)
             End If
         Loop Until bytes <= 0
+        repHttp.Close()
     End Sub
     Private Sub DownloadFile(ByVal downloadFileName As String, ByVal localFileName As String)
         Dim writer As Stream = Nothing

@@ -120,6 +120,19 @@ Public Class DownloadUpdatesFormTests
     End Sub
 
     <Fact>
+    Public Sub UpdateDownloadsUnpacksAndStartsMainProgram()
+        File.Copy(Path.Combine(root, "tests", "update-2.0.rar"), Path.Combine(Me.served, "update-2.0.rar"))
+        Serve("update-1.0.rar")
+        Assert.True(RunForm(Sub(form) CType(form.Controls("btnStartDownload"), Button).PerformClick()))
+        Assert.Equal("update-1.0.rar", File.ReadAllText("LatestUpdates/update-1.0.rar"))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(Me.served, "update-2.0.rar")), File.ReadAllBytes("LatestUpdates/update-2.0.rar"))
+        Assert.Equal("OptimusLight 2.0", File.ReadAllText("readme.txt"))
+        Assert.Equal("New report layouts", File.ReadAllText(Path.Combine("Reports", "notes.txt")))
+        Assert.False(File.Exists(Path.Combine(Me.parent, "outside.txt")))
+        AssertMainProgramStarted()
+    End Sub
+
+    <Fact>
     Public Sub SkipClosesAndStartsMainProgram()
         Serve("update-1.0.rar")
         Assert.True(RunForm(Sub(form)
