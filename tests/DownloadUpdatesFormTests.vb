@@ -97,6 +97,7 @@ Public Class DownloadUpdatesFormTests
                             End Sub))
         Assert.Equal("تم العثور على نسخة أحدث ، للمتابعة اضغط تحديث", status)
         Assert.True(Directory.Exists("LatestUpdates"))
+        AssertMainProgramStarted()
     End Sub
 
     <Fact>
