@@ -40,6 +40,7 @@ Public Class DownloadUpdatesForm
 
     Private Sub Download()
         Dim rarPath As String
+        Dim updated As Boolean = False
         Try
             filesRead = 0
 
@@ -84,29 +85,37 @@ Public Class DownloadUpdatesForm
             'extract all files from rar file
             Try
                 If File.Exists(rarPath) Then
-                    Dim ARC As IArchive = ArchiveFactory.Open(rarPath)
-                    Dim cur As Object = Directory.GetCurrentDirectory
-                    For Each entry As IArchiveEntry In ARC.Entries
-                        If Not entry.IsDirectory AndAlso IsInsideFolder(CStr(cur), entry.Key) Then
-                            Console.WriteLine(entry.Key)
-                            entry.WriteToDirectory(CStr(cur), New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True})
-                        End If
-                    Next
-                    ARC.Dispose()
+                    Using ARC As IArchive = ArchiveFactory.Open(rarPath)
+                        Dim cur As Object = Directory.GetCurrentDirectory
+                        For Each entry As IArchiveEntry In ARC.Entries
+                            If Not entry.IsDirectory AndAlso IsInsideFolder(CStr(cur), entry.Key) Then
+                                Console.WriteLine(entry.Key)
+                                entry.WriteToDirectory(CStr(cur), New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True})
+                            End If
+                        Next
+                    End Using
+                    updated = True
                 End If
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
             Finally
             End Try
 
-            UpdateStatusBox("تمت عملية التحديث بنجاح")
-            Dim t As Thread = New Thread(AddressOf CloseApp)
-            t.Start()
+            If updated Then
+                UpdateStatusBox("تمت عملية التحديث بنجاح")
+                Dim t As Thread = New Thread(AddressOf CloseApp)
+                t.Start()
+            Else
+                'no record of a failed update, so that the next start offers it again
+                If File.Exists(rarPath) Then File.Delete(rarPath)
+                Me.Invoke(New MethodInvoker(AddressOf Me.Show))
+                Me.Invoke(New EnableBtnDownloadCallback(AddressOf EnableBtnDownload))
+            End If
         End Try
     End Sub
     Private Sub CloseApp()
 
-        Me.Close()
+        Me.Invoke(New MethodInvoker(AddressOf Me.Close))
     End Sub
     Private Shared Function IsInsideFolder(ByVal baseFolder As String, ByVal relativePath As String) As Boolean
         Dim basePath As String = Path.GetFullPath(baseFolder)
@@ -178,7 +187,7 @@ Public Class DownloadUpdatesForm
         End Try
 
     End Sub
-    Private Sub btnSkip_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSkip.MouseCaptureChanged
+    Private Sub btnSkip_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSkip.Click
         Me.Close()
     End Sub
 
@@ -227,10 +236,10 @@ Public Class DownloadUpdatesForm
         Dim dateRar As DateTime
         Dim webPage As String = Nothing
         Dim headReq As Object
-        GetHTTPContent(sb, httpPath)
-        webPage = sb.ToString()
-        ParseFileNamesFromWebPage(fileNamesHeap, webPage)
         Try
+            GetHTTPContent(sb, httpPath)
+            webPage = sb.ToString()
+            ParseFileNamesFromWebPage(fileNamesHeap, webPage)
             For Each fileName As String In fileNamesHeap
                 If fileName.EndsWith(".rar") Then
                     fileNameTxt = fileName

@@ -101,7 +101,7 @@ Public Class DownloadUpdatesFormTests
     End Sub
 
     <Fact>
-    Public Sub UpToDateOrMissingArchiveClosesAndStartsMainProgram()
+    Public Sub UpToDateMissingArchiveOrNoServerClosesAndStartsMainProgram()
         Serve("update-1.0.rar", "update-2.0.rar")
         Directory.CreateDirectory("LatestUpdates")
         File.WriteAllText("LatestUpdates/update-2.0.rar", "update-2.0.rar")
@@ -118,13 +118,44 @@ Public Class DownloadUpdatesFormTests
         File.WriteAllText(Path.Combine(Me.served, "index.html"), "<a href=""update-3.0.rar"">3.0</a>")
         Assert.False(RunForm(Nothing))
         AssertMainProgramStarted()
+
+        ' The update server can't be reached.
+        Me.server.Kill()
+        Me.server.WaitForExit()
+        Me.server = Nothing
+        Assert.False(RunForm(Nothing))
+        AssertMainProgramStarted()
     End Sub
 
     <Fact>
     Public Sub UpdateDownloadsUnpacksAndStartsMainProgram()
         File.Copy(Path.Combine(root, "tests", "update-2.0.rar"), Path.Combine(Me.served, "update-2.0.rar"))
-        Serve("update-1.0.rar")
-        Assert.True(RunForm(Sub(form) CType(form.Controls("btnStartDownload"), Button).PerformClick()))
+        ' The newest listed archive can't be unpacked: after its message the window shows again
+        ' with Update enabled and keeps no record of it; a retry without it updates.
+        Serve("update-1.0.rar", "update-3.0.rar")
+        Dim retried As Boolean = False
+        Using poll As New Timer() With {.Interval = 100}
+            Assert.True(RunForm(Sub(form)
+                                    ' Mono raises Shown again when the window shows again.
+                                    If poll.Enabled OrElse retried Then Return
+                                    Dim update As Button = CType(form.Controls("btnStartDownload"), Button)
+                                    AddHandler poll.Tick, _
+                                        Sub()
+                                            For Each message As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                                If message IsNot form Then message.BeginInvoke(New MethodInvoker(AddressOf message.Close))
+                                            Next
+                                            If update.Enabled AndAlso form.Visible Then
+                                                poll.Stop()
+                                                retried = Not File.Exists("LatestUpdates/update-3.0.rar")
+                                                File.Delete(Path.Combine(Me.served, "update-3.0.rar"))
+                                                update.PerformClick()
+                                            End If
+                                        End Sub
+                                    update.PerformClick()
+                                    poll.Start()
+                                End Sub))
+        End Using
+        Assert.True(retried, "the window did not show again for a retry, or kept the failed archive")
         Assert.Equal("update-1.0.rar", File.ReadAllText("LatestUpdates/update-1.0.rar"))
         Assert.Equal(File.ReadAllBytes(Path.Combine(Me.served, "update-2.0.rar")), File.ReadAllBytes("LatestUpdates/update-2.0.rar"))
         Assert.Equal("OptimusLight 2.0", File.ReadAllText("readme.txt"))
@@ -137,9 +168,7 @@ Public Class DownloadUpdatesFormTests
     Public Sub SkipClosesAndStartsMainProgram()
         Serve("update-1.0.rar")
         Assert.True(RunForm(Sub(form)
-                                Dim skip As Control = form.Controls("btnSkip")
-                                skip.Capture = True
-                                skip.Capture = False
+                                CType(form.Controls("btnSkip"), Button).PerformClick()
                             End Sub))
         AssertMainProgramStarted()
     End Sub
