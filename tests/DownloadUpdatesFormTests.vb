@@ -141,8 +141,10 @@ Public Class DownloadUpdatesFormTests
                                     Dim update As Button = CType(form.Controls("btnStartDownload"), Button)
                                     AddHandler poll.Tick, _
                                         Sub()
+                                            ' Mono's message boxes are forms; the download's progress dialog closes by itself.
                                             For Each message As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                                                If message IsNot form Then message.BeginInvoke(New MethodInvoker(AddressOf message.Close))
+                                                If message.GetType().DeclaringType Is GetType(MessageBox) Then _
+                                                    message.BeginInvoke(New MethodInvoker(AddressOf message.Close))
                                             Next
                                             If update.Enabled AndAlso form.Visible Then
                                                 poll.Stop()
