@@ -28,12 +28,14 @@ Namespace My
                 dialog.ClientSize = New System.Drawing.Size(360, 40)
                 bar.Dock = DockStyle.Fill
                 dialog.Controls.Add(bar)
+                ' Mono raises these on the first window's thread, so they hand over to the dialog's.
                 AddHandler client.DownloadProgressChanged, _
-                    Sub(sender As Object, e As DownloadProgressChangedEventArgs) bar.Value = e.ProgressPercentage
+                    Sub(sender As Object, e As DownloadProgressChangedEventArgs) _
+                        dialog.BeginInvoke(New MethodInvoker(Sub() bar.Value = e.ProgressPercentage))
                 AddHandler client.DownloadFileCompleted, _
                     Sub(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
                         failure = e.Error
-                        dialog.Close()
+                        dialog.BeginInvoke(New MethodInvoker(AddressOf dialog.Close))
                     End Sub
                 AddHandler dialog.Shown, _
                     Sub(sender As Object, e As EventArgs) client.DownloadFileAsync(New Uri(address), destinationFileName)
