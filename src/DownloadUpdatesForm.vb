@@ -245,7 +245,7 @@ Public Class DownloadUpdatesForm
                     fileNameTxt = fileName
                 End If
             Next
-            headReq = WebRequest.[Create](httpPath & fileNameTxt)
+            headReq = WebRequest.Create(httpPath & fileNameTxt)
             headReq.Method = "HEAD"
             Dim instance As Object = headReq.GetResponse
             dateRar = Convert.ToDateTime(instance.Headers.Item("Last-Modified"))
