@@ -86,11 +86,11 @@ Public Class DownloadUpdatesForm
             Try
                 If File.Exists(rarPath) Then
                     Using ARC As IArchive = ArchiveFactory.Open(rarPath)
-                        Dim cur As Object = Directory.GetCurrentDirectory
+                        Dim cur As String = Directory.GetCurrentDirectory
                         For Each entry As IArchiveEntry In ARC.Entries
-                            If Not entry.IsDirectory AndAlso IsInsideFolder(CStr(cur), entry.Key) Then
+                            If Not entry.IsDirectory AndAlso IsInsideFolder(cur, entry.Key) Then
                                 Console.WriteLine(entry.Key)
-                                entry.WriteToDirectory(CStr(cur), New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True})
+                                entry.WriteToDirectory(cur, New ExtractionOptions With {.ExtractFullPath = True, .Overwrite = True})
                             End If
                         Next
                     End Using
