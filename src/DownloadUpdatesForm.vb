@@ -247,9 +247,9 @@ Public Class DownloadUpdatesForm
             Next
             headReq = WebRequest.Create(httpPath & fileNameTxt)
             headReq.Method = "HEAD"
-            Dim instance As Object = headReq.GetResponse
-            dateRar = Convert.ToDateTime(instance.Headers.Item("Last-Modified"))
-            instance.Close()
+            Dim headResponse As Object = headReq.GetResponse
+            dateRar = Convert.ToDateTime(headResponse.Headers.Item("Last-Modified"))
+            headResponse.Close()
 
             If Not Directory.Exists("LatestUpdates") Then
 
