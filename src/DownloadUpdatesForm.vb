@@ -154,13 +154,13 @@ Public Class DownloadUpdatesForm
 
     End Sub
 
-    Private Sub GetHTTPContent(ByVal webPageString As StringBuilder, ByVal fileName As String)
+    Private Sub GetHTTPContent(ByVal webPageString As StringBuilder, ByVal url As String)
         Dim buff(8191) As Byte
         Dim readStr As String = Nothing
         Dim bytes As Integer = 0
 
         'Read from the server and write to our local buffer
-        Dim reqHttp As HttpWebRequest = CType(HttpWebRequest.Create(fileName), HttpWebRequest)
+        Dim reqHttp As HttpWebRequest = CType(HttpWebRequest.Create(url), HttpWebRequest)
         Dim repHttp As HttpWebResponse = CType(reqHttp.GetResponse(), HttpWebResponse)
         Dim reader As Stream = repHttp.GetResponseStream()
         Do
